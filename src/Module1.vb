@@ -323,7 +323,8 @@ Module Module1
                 Facturado = If(Not IsDBNull(myreader("Facturado")), CDbl(myreader("Facturado")), 0)
                 Rotacion = If(Not IsDBNull(myreader("Rotacion")), CDbl(myreader("Rotacion")), 0)
                 Plazas_ocupadas = If(Not IsDBNull(myreader("Totales")), CInt(myreader("Totales")), 0)
-                Plazas_libres = If(Not IsDBNull(myreader("Rotacion")), CInt(myreader("Rotacion")), 0)
+                ' The second Rotacion column (coches.Rotacion, position 9) is the rotation car count.
+                Plazas_libres = If(Not IsDBNull(myreader(9)), CInt(myreader(9)), 0)
                 Abonados = If(Not IsDBNull(myreader("Abonados")), CInt(myreader("Abonados")), 0)
                 Plazas_reserva = If(Not IsDBNull(myreader("Reservas")), CInt(myreader("Reservas")), 0)
                 Efectivo = If(Not IsDBNull(myreader("Efectivo")), CDbl(myreader("Efectivo")), 0)
