@@ -63,9 +63,9 @@ Module StandIn
     Function Translate(sql As String) As String
         sql = Regex.Replace(sql, "\[\w+\]\.\[dbo\]\.", "dbo.")
         sql = Regex.Replace(sql, "\[([^\]]+)\]", Function(m) """" & m.Groups(1).Value.ToLowerInvariant() & """")
-        Dim call_ As Match = Regex.Match(sql, "\bCONVERT\s*\(", RegexOptions.IgnoreCase)
-        While call_.Success
-            Dim start As Integer = call_.Index + call_.Length, depth As Integer = 0, comma As Integer = -1, i As Integer = start
+        Dim conversion As Match = Regex.Match(sql, "\bCONVERT\s*\(", RegexOptions.IgnoreCase)
+        While conversion.Success
+            Dim start As Integer = conversion.Index + conversion.Length, depth As Integer = 0, comma As Integer = -1, i As Integer = start
             Do
                 Select Case sql(i)
                     Case "("c : depth += 1
@@ -74,8 +74,8 @@ Module StandIn
                 End Select
                 i += 1
             Loop
-            sql = sql.Substring(0, call_.Index) & "CAST(" & sql.Substring(comma + 1, i - comma - 1).Trim() & " AS " & sql.Substring(start, comma - start).Trim() & ")" & sql.Substring(i + 1)
-            call_ = Regex.Match(sql, "\bCONVERT\s*\(", RegexOptions.IgnoreCase)
+            sql = sql.Substring(0, conversion.Index) & "CAST(" & sql.Substring(comma + 1, i - comma - 1).Trim() & " AS " & sql.Substring(start, comma - start).Trim() & ")" & sql.Substring(i + 1)
+            conversion = Regex.Match(sql, "\bCONVERT\s*\(", RegexOptions.IgnoreCase)
         End While
         sql = Regex.Replace(sql, "\b(YEAR|MONTH)\s*\(", "EXTRACT($1 FROM ", RegexOptions.IgnoreCase)
         sql = Regex.Replace(sql, "\bGETDATE\s*\(\s*\)", "LOCALTIMESTAMP", RegexOptions.IgnoreCase)
@@ -380,7 +380,7 @@ Class TdsSession
                     Done(If(inProc, CByte(&HFE), CByte(&HFD)), If(results, 0US, &H10US), Math.Max(reader.RecordsAffected, 0))
                 End Using
             End Using
-        Catch ex As NpgsqlException
+        Catch ex As Exception
             Output.SetLength(0)
             ErrorToken(50000, 16, ex.Message)
             Done(If(inProc, CByte(&HFE), CByte(&HFD)), 2, 0)

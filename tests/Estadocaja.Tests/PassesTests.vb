@@ -72,16 +72,16 @@ Public Class PassesTests
 
     <Fact>
     Public Sub ParkingsThatFailOrAreLeftOutGetNoRowWhileTheOthersAreWritten()
-        Dim console_ As New StringWriter()
+        Dim printed As New StringWriter()
         Dim previous As TextWriter = Console.Out
-        Console.SetOut(console_)
+        Console.SetOut(printed)
         Try
             Module1.bscar_parkings()
         Finally
             Console.SetOut(previous)
         End Try
-        Assert.Contains("[ERROR EQUINSA-DIA] Parking ID: 4. Fallo en la función." & Environment.NewLine & "Detalle: Login failed for user 'saga_user'", console_.ToString())
-        Assert.Contains("[ERROR IMASD-DIA] Parking ID: 6.", console_.ToString())
+        Assert.Contains("[ERROR EQUINSA-DIA] Parking ID: 4. Fallo en la función." & Environment.NewLine & "Detalle: Login failed for user 'saga_user'", printed.ToString())
+        Assert.Contains("[ERROR IMASD-DIA] Parking ID: 6.", printed.ToString())
         ' 4 refuses the login, 6 can't be reached, 7 is inactive and 8 is an S.L.
         Assert.Equal({1, 2, 3, 5}, Query("SELECT idparking FROM estado_admin ORDER BY idparking").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
     End Sub
