@@ -180,9 +180,6 @@ Class TdsSession
                 Case &H10 : If Not Login(message) Then Return
                 Case &H1 : Execute(Encoding.Unicode.GetString(message, BitConverter.ToInt32(message, 0), message.Length - BitConverter.ToInt32(message, 0)), Nothing, False)
                 Case &H3 : Rpc(message)
-                Case &H6
-                    Done(&HFD, &H20, 0)
-                    Send()
             End Select
         Loop
     End Sub
@@ -317,26 +314,12 @@ Class TdsSession
     ''' <summary>The parameter types that SqlClient sends for this program's values.</summary>
     Shared Function ReadValue(m As Byte(), ByRef p As Integer) As Object
         Dim type As Byte = m(p)
-        If type = &HE7 Then
-            Dim max As Integer = BitConverter.ToUInt16(m, p + 1)
-            p += 8
-            If max <> &HFFFF Then
-                Dim size As Integer = BitConverter.ToUInt16(m, p)
-                p += 2
-                If size = &HFFFF Then Return DBNull.Value
-                p += size
-                Return Encoding.Unicode.GetString(m, p - size, size)
-            End If
-            Dim total As ULong = BitConverter.ToUInt64(m, p)
-            p += 8
-            If total = ULong.MaxValue Then Return DBNull.Value
-            Dim text As New StringBuilder()
-            Do
-                Dim chunk As Integer = BitConverter.ToInt32(m, p)
-                p += 4 + chunk
-                If chunk = 0 Then Return text.ToString()
-                text.Append(Encoding.Unicode.GetString(m, p - chunk, chunk))
-            Loop
+        If type = &HE7 Then ' NVARCHAR up to 4000 characters: the longest statement here is shorter
+            Dim size As Integer = BitConverter.ToUInt16(m, p + 8)
+            p += 10
+            If size = &HFFFF Then Return DBNull.Value
+            p += size
+            Return Encoding.Unicode.GetString(m, p - size, size)
         End If
         Dim length As Integer = m(p + 2)
         p += 3 + length
@@ -344,18 +327,11 @@ Class TdsSession
         If length = 0 Then Return DBNull.Value
         Select Case type
             Case &H26 ' INTN
-                Select Case length
-                    Case 1 : Return CInt(m(at))
-                    Case 2 : Return CInt(BitConverter.ToInt16(m, at))
-                    Case 4 : Return BitConverter.ToInt32(m, at)
-                    Case Else : Return BitConverter.ToInt64(m, at)
-                End Select
+                Return BitConverter.ToInt32(m, at)
             Case &H6D ' FLTN
-                Return If(length = 4, CDbl(BitConverter.ToSingle(m, at)), BitConverter.ToDouble(m, at))
+                Return BitConverter.ToDouble(m, at)
             Case &H6F ' DATETIMN
                 Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(m, at)).AddTicks(BitConverter.ToUInt32(m, at + 4) * 100000L \ 3)
-            Case &H68 ' BITN
-                Return m(at) <> 0
         End Select
         Throw New NotSupportedException("TDS type " & type)
     End Function
@@ -373,10 +349,6 @@ Class TdsSession
                             Done(If(inProc, CByte(&HFF), CByte(&HFD)), &H11, rows)
                         End If
                     Loop While reader.NextResult()
-                    If inProc Then
-                        W.Write(CByte(&H79))
-                        W.Write(0)
-                    End If
                     Done(If(inProc, CByte(&HFE), CByte(&HFD)), If(results, 0US, &H10US), Math.Max(reader.RecordsAffected, 0))
                 End Using
             End Using
