@@ -288,9 +288,8 @@ Module Module1
         Try
             If myConn.State = ConnectionState.Closed Then myConn.Open()
 
-            ' The coches CROSS JOIN is grouped together with the charges of the day. With no cob
-            ' rows dated today the query returns no row at all, so the vehicle counts also stay 0
-            ' even when vehicles are present.
+            ' The charges of the day are right-joined to coches, so with no cob rows dated today
+            ' the query still returns the vehicle counts, with NULL amounts.
             Dim command As String = "SELECT " &
 "(SELECT SUM([pla]) FROM [SAGA].[dbo].[zon]) as PlazasTotales, " &
 "SUM(dbo.detcob.imptot) AS Facturado," &
@@ -305,13 +304,13 @@ Module Module1
 "FROM " &
 " dbo.cob INNER JOIN dbo.detcob ON dbo.cob.codins = dbo.detcob.codins AND dbo.cob.cod = dbo.detcob.codcob " &
 " INNER JOIN grupro on grupro.cod = detcob.codgrupro " &
-"CROSS JOIN (SELECT COUNT(dbo.proencir.codgrupro) AS Totales, " &
+"RIGHT JOIN (SELECT COUNT(dbo.proencir.codgrupro) AS Totales, " &
 "SUM(CASE WHEN des LIKE  '%ROTACION%' or des LIKE '%EasyPark%'  THEN 1 ELSE 0 END) AS Rotacion, " &
 "SUM(CASE WHEN des LIKE '%ABONO%' THEN 1 ELSE 0 END) AS Abonados, " &
 "SUM(CASE WHEN des LIKE '%Reserva web%' or des like '%ElParking (bonos)%' THEN 1 ELSE 0 END) AS Reservas FROM dbo.proencir INNER JOIN " &
 "dbo.grupro ON dbo.proencir.codgrupro = dbo.grupro.cod " &
 "WHERE  (dbo.proencir.estpre = 3) AND (dbo.proencir.indestpag <> 1)) coches " &
-" WHERE  (CONVERT(date,dbo.cob.fechor) =CONVERT(date,GETDATE())) " &
+" ON  (CONVERT(date,dbo.cob.fechor) =CONVERT(date,GETDATE())) " &
 "GROUP BY  coches.Totales,coches.Rotacion,coches.Reservas, coches.Abonados"
 
 
@@ -958,6 +957,8 @@ Module Module1
             myreader = myCommand.ExecuteReader()
 
             While myreader.Read()
+                ' A parking with no imasdtres_id has no row to add to.
+                If IsDBNull(myreader("imasdtres_id")) Then Continue While
                 Dim idParking As Integer = Convert.ToInt32(myreader("imasdtres_id"))
                 Dim totalReserva As Decimal
                 If IsDBNull(myreader("importe")) Then
@@ -1044,13 +1045,15 @@ Module Module1
                     ' The task uses local_mes and local_anio, not the loop counters, which are
                     ' advanced for the next month.
                     Dim tarea As Task = Task.Run(Sub()
-                                                     ' Both branches discard exceptions without logging.
                                                      ' Buscar_datos_gb_mes_historico has no catch of its
-                                                     ' own, so its failures leave no trace.
+                                                     ' own, so its failures are logged here.
                                                      If connectionstring Is Nothing Then
                                                          Try
                                                              Buscar_datos_gb_mes_historico(idparking, dtResultados, imasdetres_id, local_mes, local_anio)
-                                                         Catch
+                                                         Catch ex As Exception
+                                                             Console.ForegroundColor = ConsoleColor.Red
+                                                             Console.WriteLine("[ERROR - Mensual Centralizado] Parking: " & nombre & " (ID: " & idparking & "). Detalle: " & ex.Message)
+                                                             Console.ResetColor()
                                                          End Try
                                                      Else
                                                          Try
@@ -1065,7 +1068,10 @@ Module Module1
                                                                      Buscar_datos_imasdtres_mes_historico(CStr(idparking), myConn, imasdetres_id, dtResultados, local_mes, local_anio)
                                                                  End Using
                                                              End If
-                                                         Catch
+                                                         Catch ex As Exception
+                                                             Console.ForegroundColor = ConsoleColor.Red
+                                                             Console.WriteLine("[ERROR FATAL - " & equipos & " Mensual] Parking: " & nombre & " (ID: " & idparking & "). Detalle: " & ex.Message)
+                                                             Console.ResetColor()
                                                          End Try
                                                      End If
                                                  End Sub)
@@ -1414,8 +1420,8 @@ Module Module1
             dtData.Columns.Add("tickets", GetType(Integer))
 
             ' Rows are added from this loop while the parking tasks lock row.Table when writing
-            ' their values.
-            Dim bloqueo As New Object()
+            ' their values, so both lock the table itself.
+            Dim bloqueo As Object = dtData
 
             While myReader.Read()
                 Dim idparking As Integer = Convert.ToInt32(myReader("idparking"))
@@ -1449,9 +1455,9 @@ Module Module1
 
                 ' Sincronizar Add
                 SyncLock bloqueo
-                    ' The row is added with zeros before its task runs. A parking whose task
-                    ' throws, or whose equipos matches neither branch, is still merged with zeros,
-                    ' and that replaces any values already stored for that date.
+                    ' The row is added with zeros before its task runs. A parking whose figures
+                    ' can't be read is taken out again, so the values already stored for that date
+                    ' stay; one whose equipos matches neither branch is still merged with zeros.
                     dtData.Rows.Add(newRow)
                 End SyncLock
 
@@ -1464,6 +1470,9 @@ Module Module1
                                                          Console.ForegroundColor = ConsoleColor.Red
                                                          Console.WriteLine("[ERROR - Histórico Centralizado] Parking: " & nombre & " Fallo en Buscar_datos_gb_historico. Detalle: " & ex.Message)
                                                          Console.ResetColor()
+                                                         SyncLock bloqueo
+                                                             dtData.Rows.Remove(newRow)
+                                                         End SyncLock
                                                      End Try
                                                  Else
                                                      Try
@@ -1482,6 +1491,9 @@ Module Module1
                                                          Console.ForegroundColor = ConsoleColor.Red
                                                          Console.WriteLine("[ERROR FATAL - " & equipos & "] Parking: " & nombre & " Fallo en conexión remota histórica. Detalle: " & ex.Message)
                                                          Console.ResetColor()
+                                                         SyncLock bloqueo
+                                                             dtData.Rows.Remove(newRow)
+                                                         End SyncLock
                                                      End Try
                                                  End If
                                              End Sub)
@@ -1533,7 +1545,7 @@ Module Module1
 
     ''' <summary>
     ''' Fills the row for one date from the SQL Server equipment database. Errors are logged and the
-    ''' row keeps its zeros.
+    ''' row is taken out of its table, so it is not merged.
     ''' </summary>
     Public Sub Buscar_datos_equinsa_historico(idparking As Integer, myConn As SqlConnection, fecha As Date, row As DataRow, codins_saga As String)
         Dim Total As Integer = 0
@@ -1548,9 +1560,9 @@ Module Module1
 
         Try
             If myConn.State = ConnectionState.Closed Then myConn.Open()
-            ' The coches subquery has no date filter. total, rotacion, reserva and abonado_reserva
-            ' therefore count vehicles present when the job runs, not on @fecha, even for past
-            ' dates.
+            ' The coches subquery has no date filter: it counts the vehicles present when the job
+            ' runs, so total, rotacion, reserva and abonado_reserva are only read when @fecha is
+            ' today. The charges are right-joined to it, so a date with no charges still gives a row.
             Dim command As String = "SELECT " &
             "(SELECT SUM([pla]) FROM [SAGA].[dbo].[zon]) as PlazasTotales, " &
             "SUM(dbo.detcob.imptot) AS Facturado, " &
@@ -1559,13 +1571,13 @@ Module Module1
             "FROM " &
             "dbo.cob INNER JOIN dbo.detcob ON dbo.cob.codins = dbo.detcob.codins AND dbo.cob.cod = dbo.detcob.codcob " &
             "INNER JOIN grupro on grupro.cod = detcob.codgrupro " &
-            "CROSS JOIN (SELECT COUNT(dbo.proencir.codgrupro) AS Totales, " &
+            "RIGHT JOIN (SELECT COUNT(dbo.proencir.codgrupro) AS Totales, " &
             "SUM(CASE WHEN des LIKE '%ROTACION%' or des LIKE '%EasyPark%' THEN 1 ELSE 0 END) AS Rotacion, " &
             "SUM(CASE WHEN des LIKE '%ABONO%' THEN 1 ELSE 0 END) AS Abonados, " &
             "SUM(CASE WHEN des LIKE '%Reserva web%' or des like '%ElParking (bonos)%' THEN 1 ELSE 0 END) AS Reservas FROM dbo.proencir INNER JOIN " &
             "dbo.grupro ON dbo.proencir.codgrupro = dbo.grupro.cod " &
             "WHERE (dbo.proencir.estpre = 3) AND (dbo.proencir.indestpag <> 1)) coches " &
-            "WHERE (CONVERT(date,dbo.cob.fechor) = @fecha) " &
+            "ON (CONVERT(date,dbo.cob.fechor) = @fecha) " &
             "GROUP BY coches.Totales, coches.Rotacion, coches.Reservas, coches.Abonados"
             Dim sqlCmd As New SqlCommand(command, myConn) With {
                 .CommandTimeout = 300
@@ -1576,10 +1588,12 @@ Module Module1
             While myreader.Read
                 Facturado = If(Not IsDBNull(myreader("Facturado")), CDbl(myreader("Facturado")), 0)
                 Frotacion = If(Not IsDBNull(myreader("RotacionMonto")), CDbl(myreader("RotacionMonto")), 0)
-                Total = If(Not IsDBNull(myreader("Totales")), CInt(myreader("Totales")), 0)
-                Rotacion = If(Not IsDBNull(myreader("CochesRotacion")), CInt(myreader("CochesRotacion")), 0)
-                Abonado_reserva = If(Not IsDBNull(myreader("CochesAbonados")), CInt(myreader("CochesAbonados")), 0)
-                Reserva = If(Not IsDBNull(myreader("CochesReservas")), CInt(myreader("CochesReservas")), 0)
+                If fecha.Date = Date.Today Then
+                    Total = If(Not IsDBNull(myreader("Totales")), CInt(myreader("Totales")), 0)
+                    Rotacion = If(Not IsDBNull(myreader("CochesRotacion")), CInt(myreader("CochesRotacion")), 0)
+                    Abonado_reserva = If(Not IsDBNull(myreader("CochesAbonados")), CInt(myreader("CochesAbonados")), 0)
+                    Reserva = If(Not IsDBNull(myreader("CochesReservas")), CInt(myreader("CochesReservas")), 0)
+                End If
                 PlazaTotales = If(Not IsDBNull(myreader("PlazasTotales")), CInt(myreader("PlazasTotales")), 0)
             End While
             myreader.Close()
@@ -1632,6 +1646,9 @@ Module Module1
             Console.ForegroundColor = ConsoleColor.Yellow
             Console.WriteLine("[ERROR EQUINSA-HISTORICO] Parking ID: " & idparking & ". Detalle: " & ex.Message)
             Console.ResetColor()
+            SyncLock row.Table
+                row.Table.Rows.Remove(row)
+            End SyncLock
         End Try
     End Sub
     ''' <summary>
@@ -1662,6 +1679,7 @@ Module Module1
                                     " " & SqlFiltroAbonos & " as description" &
                                     " FROM 3access.payment inner join payment_product on pa_id=ppr_pa_id" &
                                     " And date(pa_datetime)=@fecha" &
+                                    " group by pa_id" &
                                     ") as datos" &
                                     " GROUP BY fecha;"
 
@@ -1710,6 +1728,9 @@ Module Module1
             Console.ForegroundColor = ConsoleColor.Yellow
             Console.WriteLine("[ERROR IMASD-HISTORICO] Parking ID: " & parking & ". Detalle: " & ex.Message)
             Console.ResetColor()
+            SyncLock row.Table
+                row.Table.Rows.Remove(row)
+            End SyncLock
         End Try
     End Sub
 

@@ -1,9 +1,10 @@
 -- Sample rows for the central database Dratetor (PostgreSQL behind the SQL Server stand-in),
--- dated from the day they are loaded. imasdtres_id is each parking's id in velmeren.
+-- dated from the day they are loaded. imasdtres_id is each parking's id in velmeren;
+-- Centro Sur has none.
 SET search_path = dbo;
 INSERT INTO parking VALUES
  (1, 'Centro Norte', 1, NULL, NULL, 101, NULL, NULL, NULL, NULL),
- (2, 'Centro Sur', 1, NULL, NULL, 102, NULL, NULL, NULL, NULL),
+ (2, 'Centro Sur', 1, NULL, NULL, NULL, NULL, NULL, NULL, NULL),
  (3, 'Saga Plaza', 1, 'saga', 'Equinsa', 103, '127.0.0.1', 'saga_user', 'saga_pass', '1'),
  (4, 'Saga Puerto', 1, 'saga', 'Equinsa', 104, '127.0.0.1', 'saga_user', 'clave_mala', '1'),
  (5, 'Accesos Mercado', 1, '3access', 'ImasDtres', 105, '127.0.0.1', 'access_user', 'access_pass', NULL),
@@ -34,4 +35,9 @@ INSERT INTO vista_total VALUES
 INSERT INTO vista_reservas_final VALUES
  ('TelPark', 'Centro Norte', CURRENT_DATE + time '12:00', CURRENT_DATE + 40 + time '12:00', 200, 1, NULL),
  ('TelPark', 'Centro Norte', CURRENT_DATE + time '12:00', CURRENT_DATE + time '12:00', 100, 1, 1),
- ('Parclick', 'Centro Norte', CURRENT_DATE + time '12:00', CURRENT_DATE + time '12:00', 80, 1, NULL);
+ ('Parclick', 'Centro Norte', CURRENT_DATE + time '12:00', CURRENT_DATE + time '12:00', 80, 1, NULL),
+ ('TelPark', 'Centro Sur', CURRENT_DATE + time '12:00', CURRENT_DATE + time '12:00', 60, 2, NULL);
+
+-- Yesterday's figures of Accesos Estacion, stored by a run when it could still be reached.
+INSERT INTO estado_admin_historico (idparking, fecha, total, rotacion, reserva, abonado_reserva, facturado, frotacion, frotacion_apps, PlazasTotales, ultima_actualizacion, tickets)
+VALUES (6, CURRENT_DATE - 1, 0, 0, 0, 0, 40, 40, 0, 90, CURRENT_DATE - 1 + time '23:55', 3);

@@ -56,7 +56,8 @@ CREATE TABLE account_bays_unspecified (abu_id INT PRIMARY KEY, abu_acc_id INT, a
 CREATE TABLE occupationSignalLog (osl_id INT PRIMARY KEY, osl_datetime DATETIME, osl_occupationSignalFull INT);
 INSERT INTO terminal VALUES (1, 2), (2, 1);
 INSERT INTO zone VALUES (1, 80), (2, 40);
--- Stays and subscription renewals (Spanish, English, French) today, yesterday and ten days ago.
+-- Stays and subscription renewals (Spanish, English, French) today, yesterday and ten days ago;
+-- yesterday's stay has two product rows.
 INSERT INTO payment VALUES
  (1, CURDATE() + INTERVAL 10 MINUTE, 15.00, 1, 1),
  (2, CURDATE() + INTERVAL 20 MINUTE, 8.00, 2, 2),
@@ -67,7 +68,7 @@ INSERT INTO payment VALUES
  (7, CURDATE() - INTERVAL 10 DAY + INTERVAL 12 HOUR, 9.00, 1, 1);
 INSERT INTO payment_product VALUES
  (1, 1, 'Estancia 2 horas'), (2, 2, 'Estancia'), (3, 3, 'Actualización suscripción mensual'),
- (4, 4, 'Monthly subscription update'), (5, 5, 'Estancia'), (6, 6, 'Mise à jour abonnement'), (7, 7, 'Estancia');
+ (4, 4, 'Monthly subscription update'), (5, 5, 'Estancia'), (6, 6, 'Mise à jour abonnement'), (7, 7, 'Estancia'), (8, 5, 'Lavado');
 INSERT INTO presentCredential VALUES (1, NULL), (2, NULL), (3, NULL), (4, 7);
 -- Subscribers: one paid ahead, one due by bank charge (two bays), one due at the till, and a
 -- deleted client.

@@ -28,6 +28,8 @@ Public Class PassesTests
         Dim month As Date = Today
         ' Bookings: ElParking 100 less 15% and the central view's TelPark 200 less 15%.
         Expect(Written("estado_admin_mes", 1, month), "facturado", InMonth(month, 0, 350, 10, 70), "abonados", 0, "frotacion", InMonth(month, 0, 150, 10, 70), "reservas", 255)
+        ' Centro Sur has no imasdtres_id, so its central-view TelPark booking has no row to go to.
+        Expect(Written("estado_admin_mes", 2, month), "reservas", 0)
         ' Bookings: Parclick 50 less 18% and TelPark 20 less 15%; app rotation from entsal.
         Expect(Written("estado_admin_mes", 3, month), "facturado", InMonth(month, 0, 65.5, 1, 12, 10, 30), "abonados", 145,
                "frotacion", InMonth(month, 0, 20.5, 1, 7, 10, 30), "rotacion_apps", InMonth(month, 0, 10.5, 1, 3), "reservas", 58)
@@ -40,15 +42,19 @@ Public Class PassesTests
         Module1.bscar_parkings_historico()
         Dim secondRun As DateTime = Now.AddSeconds(-1)
         Module1.bscar_parkings_historico()
-        For Each days As DataRow In Query("SELECT idparking, COUNT(*) AS dias, MIN(fecha) AS desde, MAX(fecha) AS hasta, MIN(ultima_actualizacion) AS escrito FROM estado_admin_historico GROUP BY idparking").Rows
+        Dim rewritten As DataTable = Query("SELECT idparking, COUNT(*) AS dias, MIN(fecha) AS desde, MAX(fecha) AS hasta FROM estado_admin_historico WHERE ultima_actualizacion >= @p0 GROUP BY idparking ORDER BY idparking", secondRun)
+        ' 4 refuses the login and 6 can't be reached: they get no day, and 6 keeps the one stored before.
+        Assert.Equal({1, 2, 3, 5}, rewritten.Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
+        For Each days As DataRow In rewritten.Rows
             Expect(days, "dias", 10, "desde", Today.AddDays(-10).ToString(), "hasta", Today.AddDays(-1).ToString())
-            Assert.True(CDate(days("escrito")) >= secondRun)
         Next
         Dim yesterday As Date = Today.AddDays(-1)
+        Expect(Written("estado_admin_historico", 6, yesterday), "facturado", 40, "tickets", 3)
         Expect(Written("estado_admin_historico", 1, yesterday), "total", 10, "rotacion", 10, "facturado", 300, "frotacion", 300)
-        Expect(Written("estado_admin_historico", 3, yesterday), "total", 5, "rotacion", 3, "reserva", 1, "abonado_reserva", 1, "facturado", 12, "frotacion", 12,
+        ' The cars present now are not yesterday's.
+        Expect(Written("estado_admin_historico", 3, yesterday), "total", 0, "rotacion", 0, "reserva", 0, "abonado_reserva", 0, "facturado", 12, "frotacion", 12,
                "frotacion_apps", 3, "PlazasTotales", 150, "tickets", 2)
-        ' The French subscription renewal is left out of frotacion.
+        ' The French subscription renewal is left out of frotacion, and the stay with two products counts once.
         Expect(Written("estado_admin_historico", 5, yesterday), "total", 0, "facturado", 52, "frotacion", 12, "PlazasTotales", 120, "tickets", 2)
         Expect(Written("estado_admin_historico", 3, Today.AddDays(-10)), "facturado", 30, "tickets", 1)
     End Sub
