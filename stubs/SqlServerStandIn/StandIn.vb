@@ -372,7 +372,6 @@ Class TdsSession
                 Case "smallint", "integer" : kinds(i) = 4 : W.Write({&H26, 4})
                 Case "bigint" : kinds(i) = 8 : W.Write({&H26, 8})
                 Case "numeric", "double precision", "real" : kinds(i) = &H6D : W.Write({&H6D, 8})
-                Case "boolean" : kinds(i) = &H68 : W.Write({&H68, 1})
                 Case "date" : kinds(i) = &H28 : W.Write(CByte(&H28))
                 Case "timestamp without time zone", "timestamp with time zone" : kinds(i) = &H6F : W.Write({&H6F, 8})
                 Case Else
@@ -396,7 +395,6 @@ Class TdsSession
                     Case 4 : W.Write(CByte(4)) : W.Write(Convert.ToInt32(value))
                     Case 8 : W.Write(CByte(8)) : W.Write(Convert.ToInt64(value))
                     Case &H6D : W.Write(CByte(8)) : W.Write(Convert.ToDouble(value))
-                    Case &H68 : W.Write(CByte(1)) : W.Write(CBool(value))
                     Case &H28
                         Dim days As Integer = CDate(value).Subtract(DateTime.MinValue).Days
                         W.Write({3, CByte(days And 255), CByte((days >> 8) And 255), CByte(days >> 16)})
