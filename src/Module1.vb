@@ -5,7 +5,7 @@ Imports System.Configuration
 Module Module1
 
     ''' <summary>
-    ''' Only bscar_parkings assigns this shared field; the other methods declare their own local
+    ''' Only buscar_parkings assigns this shared field; the other methods declare their own local
     ''' myCommand.
     ''' </summary>
     Private myCommand As SqlCommand
@@ -44,21 +44,21 @@ Module Module1
         Console.WriteLine("Iniciando la búsqueda de datos de parkings (Diaria/Mes en curso)...")
         ' Order matters: the monthly historical pass runs last and rewrites the current month's
         ' estado_admin_mes rows written by this step.
-        bscar_parkings()
+        buscar_parkings()
         Console.WriteLine("Proceso de búsqueda de parkings diario/mes en curso finalizado.")
 
         ' --- 2. Ejecutar el proceso histórico ---
         Console.WriteLine("Iniciando la búsqueda de datos de parkings (Diaria de 2025)...")
-        bscar_parkings_historico()
+        buscar_parkings_historico()
         Console.WriteLine("Proceso de búsqueda de parkings Diaria de 2025.")
 
         Console.WriteLine("Iniciando la búsqueda de datos de parkings (Mensual de 2025)...")
-        bscar_parkings_historico_mensual()
+        buscar_parkings_historico_mensual()
         Console.WriteLine("Proceso de búsqueda de parkings Mensual de 2025 finalizado.")
     End Sub
 
 #Region "Diaria mes en curso"
-    Sub bscar_parkings()
+    Sub buscar_parkings()
         'RECUPERAMOS DE VELMEREN EL NUMERO DE COCHES DE ROTACION Y EL IMPORTE DE LAS RESERVAS DE ESTE MES PARA COMPARAR EL IMPORTE FACTURADO EN EL SOFTWARE EQUINSA O SABER SI EN IMASDTRES SE ESTAN COBRANDO ABONOS EN VEZ DE TICKETS VENTA DIFERIDA
         Dim dtResultados As DataTable = ObtenerDatosReservasYRotaciones(Year(Now), Month(Now))
         Dim dtresultados_dia As DataTable = ObtenerDatosReservasYRotaciones_dia()
@@ -991,7 +991,7 @@ Module Module1
     ''' Procesa y almacena el estado histórico mensual de todos los parkings activos
     ''' desde el mes de hace diez días hasta el mes actual.
     ''' </summary>
-    Sub bscar_parkings_historico_mensual()
+    Sub buscar_parkings_historico_mensual()
         ' The start month is the month of the date ten days ago, so early in a month the previous
         ' month is refreshed too. Run on the 5th, it processes last month and this month; run on
         ' the 20th, only this month.
@@ -1304,7 +1304,7 @@ Module Module1
     ''' <summary>
     ''' This writes to the same table and key (idparking, mes, anio) as anadir_datos_mes. Main runs
     ''' this monthly pass last, and its loop always reaches the current month, so the current-month
-    ''' row written earlier by bscar_parkings is overwritten here. For the SQL Server equipment
+    ''' row written earlier by buscar_parkings is overwritten here. For the SQL Server equipment
     ''' branch, the abonados column then holds the subscription total for periods covering the 15th,
     ''' not the total for periods covering today.
     ''' </summary>
@@ -1352,11 +1352,11 @@ Module Module1
     ''' Procesa y almacena el estado histórico día a día de todos los parkings activos
     ''' desde hace diez días hasta el día de ayer.
     ''' </summary>
-    Sub bscar_parkings_historico()
+    Sub buscar_parkings_historico()
         ' --- Bucle Principal: Iterar día a día ---
         Dim fechaDesde As Date = Date.Today.AddDays(-10)
         ' The range runs from ten days ago to yesterday, which is ten days. Run on the 15th, it
-        ' covers the 5th to the 14th; today is handled by bscar_parkings instead.
+        ' covers the 5th to the 14th; today is handled by buscar_parkings instead.
         Dim fechaHasta As Date = Date.Today.AddDays(-1)
 
         Console.WriteLine("Iniciando la búsqueda de datos de parkings (Histórico) desde " & fechaDesde.ToShortDateString() & " hasta " & fechaHasta.ToShortDateString() & "...")

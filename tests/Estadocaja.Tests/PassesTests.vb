@@ -8,7 +8,7 @@ Public Class PassesTests
 
     <Fact>
     Public Sub TodayStatusIsWrittenForEachBranch()
-        Module1.bscar_parkings()
+        Module1.buscar_parkings()
         ' Central views: every vista_estado_caja row of the parking counts.
         Expect(Written("estado_admin", 1), "total", 30, "rotacion", 30, "facturado", 760.75, "frotacion", 760.75, "abonos", 20, "media", 45.5,
                "total_cobrar", 910, "cobrado", 700, "pendiente", 210, "pendiente_caja", 100, "pendiente_trans", 60, "pendiente_banco", 50, "estado", "DESCONOCIDO")
@@ -24,7 +24,7 @@ Public Class PassesTests
 
     <Fact>
     Public Sub ThisMonthTakingsAddTheBookingsLessEachOperatorsShare()
-        Module1.bscar_parkings()
+        Module1.buscar_parkings()
         Dim month As Date = Today
         ' Bookings: ElParking 100 less 15% and the central view's TelPark 200 less 15%.
         Expect(Written("estado_admin_mes", 1, month), "facturado", InMonth(month, 0, 350, 10, 70), "abonados", 0, "frotacion", InMonth(month, 0, 150, 10, 70), "reservas", 255)
@@ -39,9 +39,9 @@ Public Class PassesTests
 
     <Fact>
     Public Sub DailyHistoryCoversTheLastTenDaysAndARerunReplacesThem()
-        Module1.bscar_parkings_historico()
+        Module1.buscar_parkings_historico()
         Dim secondRun As DateTime = Now.AddSeconds(-1)
-        Module1.bscar_parkings_historico()
+        Module1.buscar_parkings_historico()
         Dim rewritten As DataTable = Query("SELECT idparking, COUNT(*) AS dias, MIN(fecha) AS desde, MAX(fecha) AS hasta FROM estado_admin_historico WHERE ultima_actualizacion >= @p0 GROUP BY idparking ORDER BY idparking", secondRun)
         ' 4 refuses the login and 6 can't be reached: they get no day, and 6 keeps the one stored before.
         Assert.Equal({1, 2, 3, 5}, rewritten.Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
@@ -61,7 +61,7 @@ Public Class PassesTests
 
     <Fact>
     Public Sub MonthlyHistoryCoversFromTheMonthOfTenDaysAgo()
-        Module1.bscar_parkings_historico_mensual()
+        Module1.buscar_parkings_historico_mensual()
         Dim month As Date = Today.AddDays(-10)
         Do
             Dim current As Boolean = month.Month = Today.Month
@@ -82,7 +82,7 @@ Public Class PassesTests
         Dim previous As TextWriter = Console.Out
         Console.SetOut(printed)
         Try
-            Module1.bscar_parkings()
+            Module1.buscar_parkings()
         Finally
             Console.SetOut(previous)
         End Try
