@@ -281,7 +281,7 @@ Module Module1
     Function Buscar_datos_equinsa(idparking As Integer,
                           myConn As SqlConnection,
                           dtresultados_dia As DataTable) As Double
-        Dim Plazas_ocupadas, PlazasTotales, Plazas_libres, Abonados, Plazas_reserva, Abonos As Integer
+        Dim Plazas_ocupadas, PlazasTotales, Plazas_rotacion, Abonados, Plazas_reserva, Abonos As Integer
         Dim Facturado, Rotacion, Efectivo, Tarjeta, Otros, Caja, Atm, Media, Total_a_cobrar, Cobrado, Pendiente, Pendiente_caja, Pendiente_transferencia, Pendiente_cargo_en_cuenta, Frotacion_apps As Double
         Dim Completo As String = "DESCONOCIDO"
         Dim Tickets As Integer = 0
@@ -323,7 +323,7 @@ Module Module1
                 Rotacion = If(Not IsDBNull(myreader("Rotacion")), CDbl(myreader("Rotacion")), 0)
                 Plazas_ocupadas = If(Not IsDBNull(myreader("Totales")), CInt(myreader("Totales")), 0)
                 ' The second Rotacion column (coches.Rotacion, position 9) is the rotation car count.
-                Plazas_libres = If(Not IsDBNull(myreader(9)), CInt(myreader(9)), 0)
+                Plazas_rotacion = If(Not IsDBNull(myreader(9)), CInt(myreader(9)), 0)
                 Abonados = If(Not IsDBNull(myreader("Abonados")), CInt(myreader("Abonados")), 0)
                 Plazas_reserva = If(Not IsDBNull(myreader("Reservas")), CInt(myreader("Reservas")), 0)
                 Efectivo = If(Not IsDBNull(myreader("Efectivo")), CDbl(myreader("Efectivo")), 0)
@@ -421,10 +421,10 @@ Module Module1
                 ' No actualiza Completo o ignora el error
             End Try
 
-            ' Argument position decides the column. The vehicle count held in Plazas_libres goes
-            ' to rotacion, Abonados goes to abonado_reserva, and the amount Rotacion goes to
+            ' Argument position decides the column. The car count Plazas_rotacion goes to
+            ' rotacion, Abonados goes to abonado_reserva, and the amount Rotacion goes to
             ' frotacion.
-            anadir_datos(idparking, Plazas_ocupadas, Plazas_libres, Plazas_reserva, Abonados, Facturado, Efectivo, Tarjeta, Otros, Caja, Atm, Abonos, Media, Total_a_cobrar, Cobrado, Pendiente, Pendiente_caja, Pendiente_transferencia, Pendiente_cargo_en_cuenta, Rotacion, Frotacion_apps, PlazasTotales, Completo, Tickets)
+            anadir_datos(idparking, Plazas_ocupadas, Plazas_rotacion, Plazas_reserva, Abonados, Facturado, Efectivo, Tarjeta, Otros, Caja, Atm, Abonos, Media, Total_a_cobrar, Cobrado, Pendiente, Pendiente_caja, Pendiente_transferencia, Pendiente_cargo_en_cuenta, Rotacion, Frotacion_apps, PlazasTotales, Completo, Tickets)
 
             Buscar_datos_equinsa = Total_a_cobrar
 
@@ -442,7 +442,7 @@ Module Module1
     ''' subscription total due, or 0 on error.
     ''' </summary>
     Public Function Buscar_datos_imasdtres(parking As String, myconn As MySqlConnection, imasdetres_id As Integer, dtresultados_dia As DataTable) As Double
-        Dim Plazas_ocupadas, Plazas_libres, Abonados, Plazas_reserva, Abonos, PlazasTotales As Integer
+        Dim Plazas_ocupadas, Plazas_rotacion, Abonados, Plazas_reserva, Abonos, PlazasTotales As Integer
         Dim Facturado, Rotacion, Efectivo, Tarjeta, Otros, Caja, Atm, Media, Total_a_cobrar, Cobrado, Pendiente, Pendiente_caja, Pendiente_transferencia, Pendiente_cargo_en_cuenta, Frotacion_apps As Double
         Dim Completo As String = "DESCONOCIDO"
         Dim Tickets As Integer = 0
@@ -511,7 +511,7 @@ Module Module1
 
             While myreader.Read
                 Plazas_ocupadas = If(Not IsDBNull(myreader("TOTAL")), CInt(myreader("TOTAL")), 0)
-                Plazas_libres = If(Not IsDBNull(myreader("ROTACION")), CInt(myreader("ROTACION")), 0)
+                Plazas_rotacion = If(Not IsDBNull(myreader("ROTACION")), CInt(myreader("ROTACION")), 0)
                 Abonados = If(Not IsDBNull(myreader("ABONADOS")), CInt(myreader("ABONADOS")), 0)
                 Plazas_reserva = 0
                 Abonos = If(Not IsDBNull(myreader("ABONOS")), CInt(myreader("ABONOS")), 0)
@@ -560,7 +560,7 @@ Module Module1
                 ' No actualiza Completo o ignora el error
             End Try
 
-            anadir_datos(parking, Plazas_ocupadas, Plazas_libres, Plazas_reserva, Abonados, Facturado, Efectivo, Tarjeta, Otros, Caja, Atm, Abonos, Media, Total_a_cobrar, Cobrado, Pendiente, Pendiente_caja, Pendiente_transferencia, Pendiente_cargo_en_cuenta, Rotacion, Frotacion_apps, PlazasTotales, Completo, Tickets)
+            anadir_datos(parking, Plazas_ocupadas, Plazas_rotacion, Plazas_reserva, Abonados, Facturado, Efectivo, Tarjeta, Otros, Caja, Atm, Abonos, Media, Total_a_cobrar, Cobrado, Pendiente, Pendiente_caja, Pendiente_transferencia, Pendiente_cargo_en_cuenta, Rotacion, Frotacion_apps, PlazasTotales, Completo, Tickets)
             Buscar_datos_imasdtres = Total_a_cobrar
         Catch ex As Exception
             Console.ForegroundColor = ConsoleColor.Yellow
@@ -1555,7 +1555,7 @@ Module Module1
         Dim Facturado As Double = 0
         Dim Frotacion As Double = 0
         Dim Frotacion_apps As Double = 0
-        Dim PlazaTotales As Integer = 0
+        Dim PlazasTotales As Integer = 0
         Dim Tickets As Integer = 0
 
         Try
@@ -1594,7 +1594,7 @@ Module Module1
                     Abonado_reserva = If(Not IsDBNull(myreader("CochesAbonados")), CInt(myreader("CochesAbonados")), 0)
                     Reserva = If(Not IsDBNull(myreader("CochesReservas")), CInt(myreader("CochesReservas")), 0)
                 End If
-                PlazaTotales = If(Not IsDBNull(myreader("PlazasTotales")), CInt(myreader("PlazasTotales")), 0)
+                PlazasTotales = If(Not IsDBNull(myreader("PlazasTotales")), CInt(myreader("PlazasTotales")), 0)
             End While
             myreader.Close()
 
@@ -1638,7 +1638,7 @@ Module Module1
                 row("facturado") = Facturado
                 row("frotacion") = Frotacion
                 row("frotacion_apps") = Frotacion_apps
-                row("PlazasTotales") = PlazaTotales
+                row("PlazasTotales") = PlazasTotales
                 row("tickets") = Tickets
             End SyncLock
 
@@ -1665,7 +1665,7 @@ Module Module1
         Dim Frotacion_apps As Double = 0
         Dim Tickets As Integer = 0
 
-        Dim PlazaTotales As Integer = 0
+        Dim PlazasTotales As Integer = 0
 
         Try
             If myconn.State = ConnectionState.Closed Then myconn.Open()
@@ -1694,7 +1694,7 @@ Module Module1
             While myreader.Read
                 Facturado = If(Not IsDBNull(myreader("Facturado")), CDbl(myreader("Facturado")), 0)
                 Frotacion = If(Not IsDBNull(myreader("Rotacion")), CDbl(myreader("Rotacion")), 0)
-                PlazaTotales = If(Not IsDBNull(myreader("PlazasTotales")), CInt(myreader("PlazasTotales")), 0)
+                PlazasTotales = If(Not IsDBNull(myreader("PlazasTotales")), CInt(myreader("PlazasTotales")), 0)
             End While
             myreader.Close()
 
@@ -1720,7 +1720,7 @@ Module Module1
                 row("facturado") = Facturado
                 row("frotacion") = Frotacion
                 row("frotacion_apps") = Frotacion_apps
-                row("PlazasTotales") = PlazaTotales
+                row("PlazasTotales") = PlazasTotales
                 row("tickets") = Tickets
             End SyncLock
 
