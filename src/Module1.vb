@@ -888,9 +888,7 @@ Module Module1
         End Using
         ' reservas_correos adds to the table it receives and returns that same table, so
         ' dtResultados carries both the booking-database amounts and the central-view amounts.
-        Dim datos As DataTable = reservas_correos(anio, mes, tabla)
-
-        Return datos
+        Return reservas_correos(anio, mes, tabla)
 
     End Function
 
@@ -932,9 +930,6 @@ Module Module1
     ''' from the central view, for the given month.
     ''' </summary>
     Function reservas_correos(anio As Integer, mes As Integer, dtResultados As DataTable) As DataTable
-        ' Se inicializa dtResultados con los datos que llegan, que se completarán
-        Dim reservadatos As DataTable = dtResultados
-
         Using myConnectionCentral As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("DratetorConnectionString").ConnectionString)
             Dim command As String
             Dim myCommand As SqlCommand
@@ -972,7 +967,7 @@ Module Module1
                 ' The amount is added to the first row whose id_parking equals imasdtres_id. With
                 ' no matching row it is dropped. Several result rows for the same imasdtres_id
                 ' (one per empresa and parking) each add to that row.
-                For Each row As DataRow In reservadatos.Rows
+                For Each row As DataRow In dtResultados.Rows
                     If Convert.ToInt32(row("id_parking")) = idParking Then
                         row("reservas") = CDbl(row("reservas")) + Convert.ToDouble(totalReserva)
                         Exit For
@@ -981,7 +976,7 @@ Module Module1
             End While
         End Using
 
-        Return reservadatos
+        Return dtResultados
     End Function
 
 #End Region
@@ -997,8 +992,6 @@ Module Module1
         ' the 20th, only this month.
         Dim mesIterar As Integer = Month(Today.AddDays(-10))
         Dim anioIterar As Integer = Year(Today.AddDays(-10))
-        Dim mesIterar_old As Integer = mesIterar
-        Dim anioIterar_old As Integer = anioIterar
         Dim anioActual As Integer = DateTime.Now.Year
         Dim mesActual As Integer = DateTime.Now.Month
 
@@ -1419,10 +1412,6 @@ Module Module1
             dtData.Columns.Add("PlazasTotales", GetType(Integer))
             dtData.Columns.Add("tickets", GetType(Integer))
 
-            ' Rows are added from this loop while the parking tasks lock row.Table when writing
-            ' their values, so both lock the table itself.
-            Dim bloqueo As Object = dtData
-
             While myReader.Read()
                 Dim idparking As Integer = Convert.ToInt32(myReader("idparking"))
                 Dim nombre As String = myReader("nombre").ToString()
@@ -1453,8 +1442,9 @@ Module Module1
                 newRow("PlazasTotales") = 0
                 newRow("tickets") = 0
 
-                ' Sincronizar Add
-                SyncLock bloqueo
+                ' Sincronizar Add: the parking tasks lock row.Table, this same table, when they
+                ' write their values.
+                SyncLock dtData
                     ' The row is added with zeros before its task runs. A parking whose figures
                     ' can't be read is taken out again, so the values already stored for that date
                     ' stay; one whose equipos matches neither branch is still merged with zeros.
@@ -1470,7 +1460,7 @@ Module Module1
                                                          Console.ForegroundColor = ConsoleColor.Red
                                                          Console.WriteLine("[ERROR - Histórico Centralizado] Parking: " & nombre & " Fallo en Buscar_datos_gb_historico. Detalle: " & ex.Message)
                                                          Console.ResetColor()
-                                                         SyncLock bloqueo
+                                                         SyncLock dtData
                                                              dtData.Rows.Remove(newRow)
                                                          End SyncLock
                                                      End Try
@@ -1491,7 +1481,7 @@ Module Module1
                                                          Console.ForegroundColor = ConsoleColor.Red
                                                          Console.WriteLine("[ERROR FATAL - " & equipos & "] Parking: " & nombre & " Fallo en conexión remota histórica. Detalle: " & ex.Message)
                                                          Console.ResetColor()
-                                                         SyncLock bloqueo
+                                                         SyncLock dtData
                                                              dtData.Rows.Remove(newRow)
                                                          End SyncLock
                                                      End Try
