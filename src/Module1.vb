@@ -40,14 +40,14 @@ Module Module1
     End Property
 
     Sub Main()
-        ' --- 1. Ejecutar la actualización del estado del día y del mes en curso ---
+        ' Ejecutar la actualización del estado del día y del mes en curso
         Console.WriteLine("Iniciando la búsqueda de datos de parkings (Diaria/Mes en curso)...")
         ' Order matters: the monthly historical pass runs last and rewrites the current month's
         ' estado_admin_mes rows written by this step.
         buscar_parkings()
         Console.WriteLine("Proceso de búsqueda de parkings diario/mes en curso finalizado.")
 
-        ' --- 2. Ejecutar el proceso histórico ---
+        ' Ejecutar el proceso histórico
         Console.WriteLine("Iniciando la búsqueda de datos de parkings (Diaria de 2025)...")
         buscar_parkings_historico()
         Console.WriteLine("Proceso de búsqueda de parkings Diaria de 2025.")
@@ -616,7 +616,6 @@ Module Module1
                 myCommand.ExecuteNonQuery()
             End Using
         Catch ex As Exception
-            ' --- CÓDIGO DE DIAGNÓSTICO ---
             Console.ForegroundColor = ConsoleColor.Red
             Console.WriteLine("[ERROR DB Central] Fallo al insertar/actualizar datos diarios para Parking ID: " & idparking)
             Console.WriteLine("Detalle: " & ex.Message)
@@ -626,7 +625,7 @@ Module Module1
 
 #End Region
 
-#Region "diario mes en curso"
+#Region "Mes en curso"
 
     ''' <summary>
     ''' Monthly takings for the current month. TOTAL only includes the payment codes 0, 1, 2 and 6
@@ -825,7 +824,6 @@ Module Module1
                 mergeCommand.ExecuteNonQuery()
             End Using
         Catch ex As Exception
-            ' --- CÓDIGO DE DIAGNÓSTICO ---
             Console.ForegroundColor = ConsoleColor.Red
             Console.WriteLine("[ERROR DB Central] Fallo al insertar/actualizar datos mensuales para Parking ID: " & idparking)
             Console.WriteLine("Detalle: " & ex.Message)
@@ -997,12 +995,12 @@ Module Module1
 
         ' Iterar mes a mes hasta el mes actual
         While anioIterar < anioActual OrElse (anioIterar = anioActual AndAlso mesIterar <= mesActual)
-            ' 1. Obtener los datos de reservas y rotación para el mes en curso de la iteración
+            ' Obtener los datos de reservas y rotación para el mes en curso de la iteración
             Console.WriteLine("Procesando histórico MENSUAL para: " & mesIterar.ToString("00") & "/" & anioIterar)
             ' Booking data is loaded once per month, before that month's parking tasks start.
             Dim dtResultados As DataTable = ObtenerDatosReservasYRotaciones(anioIterar, mesIterar)
 
-            ' 2. Conectar a la base de datos central para obtener la lista de parkings
+            ' Conectar a la base de datos central para obtener la lista de parkings
             Using myConnectionCentral As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("DratetorConnectionString").ConnectionString)
                 Dim myReader As SqlDataReader
                 Dim myCommand As SqlCommand
@@ -1018,7 +1016,7 @@ Module Module1
                     Return
                 End Try
 
-                ' 3. Iterar por cada parking y lanzar una tarea asíncrona para procesarlo
+                ' Iterar por cada parking y lanzar una tarea asíncrona para procesarlo
                 Dim tasks As New List(Of Task)()
                 While myReader.Read()
                     Dim idparking As Integer = CInt(myReader("idparking"))
@@ -1072,11 +1070,11 @@ Module Module1
                 End While
 
                 myReader.Close()
-                ' 4. Esperar a que todas las tareas del mes actual se completen
+                ' Esperar a que todas las tareas del mes actual se completen
                 Task.WaitAll(tasks.ToArray())
             End Using
 
-            ' 5. Avanzar al siguiente mes
+            ' Avanzar al siguiente mes
             mesIterar += 1
             ' Month 12 rolls over to month 1 of the next year, which keeps the loop condition
             ' valid across a year end.
@@ -1137,7 +1135,7 @@ Module Module1
             End While
             myReader.Close()
 
-            ' --- Consulta para total_a_cobrar ---
+            ' Consulta para total_a_cobrar
             Dim cmdCobrar As New SqlCommand("SELECT " &
                             "SUM(dbo.renpro.imppencob) AS [TOTAL A COBRAR] " &
                             "FROM dbo.renpro " &
@@ -1156,7 +1154,6 @@ Module Module1
                 total_a_cobrar = If(Not IsDBNull(readerCobrar("TOTAL A COBRAR")), CDbl(readerCobrar("TOTAL A COBRAR")), 0)
             End If
             readerCobrar.Close()
-            ' --- Fin de la consulta para total_a_cobrar ---
 
             ' Lógica para buscar la reserva
             Dim rows As DataRow() = dtResultados.Select("id_parking = " & imasdetres_id)
@@ -1236,8 +1233,6 @@ Module Module1
             End If
             myreader2.Close()
 
-
-            '*************************************aqui reservas
 
             Dim rows As DataRow() = dtResultados.Select("id_parking = " & imasdetres_id)
             If rows.Length > 0 Then
@@ -1340,13 +1335,12 @@ Module Module1
 
 #End Region
 
-#Region "Diaria del 2025"
+#Region "Histórico diario"
     ''' <summary>
     ''' Procesa y almacena el estado histórico día a día de todos los parkings activos
     ''' desde hace diez días hasta el día de ayer.
     ''' </summary>
     Sub buscar_parkings_historico()
-        ' --- Bucle Principal: Iterar día a día ---
         Dim fechaDesde As Date = Date.Today.AddDays(-10)
         ' The range runs from ten days ago to yesterday, which is ten days. Run on the 15th, it
         ' covers the 5th to the 14th; today is handled by buscar_parkings instead.
@@ -1361,10 +1355,10 @@ Module Module1
         While fechaIterada <= fechaHasta
             Console.WriteLine("Procesando fecha: " & fechaIterada.ToShortDateString())
 
-            ' 1. Obtener todos los datos de todos los parkings para la fecha iterada
+            ' Obtener todos los datos de todos los parkings para la fecha iterada
             Dim dtData As DataTable = ObtenerDatosHistoricosPorDia(fechaIterada)
 
-            ' 2. "Bulk insert" o actualización masiva de esos datos en la DB_central
+            ' "Bulk insert" o actualización masiva de esos datos en la DB_central
             InsertarOActualizarHistorico(dtData)
 
             fechaIterada = fechaIterada.AddDays(1)
