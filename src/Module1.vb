@@ -9,7 +9,6 @@ Module Module1
     ''' myCommand.
     ''' </summary>
     Private myCommand As SqlCommand
-    Private myConnection As SqlConnection
     Private ReadOnly Property SqlFiltroAbonos As String
         Get
             ' Classifies each payment product as 'Abono' when its lowercased description matches
